@@ -59,7 +59,7 @@ Module AllplanIDs
 
         Try
             Using client As WebClient = New WebClient()
-                data = client.DownloadString("https://www.cad-tools.example/menu/sonder/allplan.ids")
+                data = client.DownloadString(System.Configuration.ConfigurationManager.AppSettings("DownloadAddress"))
             End Using
 
         Catch ex As Exception
