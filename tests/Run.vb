@@ -2,6 +2,10 @@ Imports System.IO
 Imports System.Net
 Imports System.Text
 Imports System.Threading
+Imports Xunit
+
+' The exes' message boxes share one display, so the tests run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
 ''' Starts the built exes as a user does (mono, MONO_IOMAP=all) on folders that a test makes.
@@ -33,8 +37,11 @@ Module Run
         Next
     End Sub
 
-    ''' <summary>Runs mono exe with the arguments and returns the exit code.</summary>
-    Function Start(exe As String, args As String, Optional env As Dictionary(Of String, String) = Nothing, Optional seconds As Integer = 60) As Integer
+    ''' <summary>
+    ''' Runs mono exe with the arguments until it ends. A message box titled box (a regular
+    ''' expression, on the Xvfb display) is answered with Return; the result is how many were.
+    ''' </summary>
+    Function Start(exe As String, args As String, Optional env As Dictionary(Of String, String) = Nothing, Optional box As String = "^(Info|Hinweis)$") As Integer
         Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & args)
         psi.UseShellExecute = False
         psi.WorkingDirectory = Path.GetDirectoryName(exe)
@@ -44,12 +51,17 @@ Module Run
                 psi.EnvironmentVariables(kv.Key) = kv.Value
             Next
         End If
+        Dim answered As Integer = 0
         Using p As Process = Process.Start(psi)
-            If Not p.WaitForExit(seconds * 1000) Then
-                p.Kill()
-                Throw New TimeoutException(exe & " did not end")
-            End If
-            Return p.ExitCode
+            For i As Integer = 1 To 600
+                If p.WaitForExit(200) Then Return answered
+                Using x As Process = Process.Start(New ProcessStartInfo("xdotool", "search --name """ & box & """ key --window %1 Return") With {.UseShellExecute = False, .RedirectStandardError = True})
+                    x.WaitForExit()
+                    If x.ExitCode = 0 Then answered += 1
+                End Using
+            Next
+            p.Kill()
+            Throw New TimeoutException(exe & " did not end")
         End Using
     End Function
 
