@@ -38,10 +38,10 @@ Module Run
     End Sub
 
     ''' <summary>
-    ''' Runs mono exe with the arguments until it ends. A message box titled box (a regular
-    ''' expression, on the Xvfb display) is answered with Return; the result is how many were.
+    ''' Runs mono exe with the arguments until it ends. A message box on the Xvfb display is
+    ''' answered with Return on its OK button; the result is how many were.
     ''' </summary>
-    Function Start(exe As String, args As String, Optional env As Dictionary(Of String, String) = Nothing, Optional box As String = "^(Info|Hinweis)$") As Integer
+    Function Start(exe As String, args As String, Optional env As Dictionary(Of String, String) = Nothing) As Integer
         Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & args)
         psi.UseShellExecute = False
         psi.WorkingDirectory = Path.GetDirectoryName(exe)
@@ -55,7 +55,7 @@ Module Run
         Using p As Process = Process.Start(psi)
             For i As Integer = 1 To 600
                 If p.WaitForExit(200) Then Return answered
-                Using x As Process = Process.Start(New ProcessStartInfo("xdotool", "search --name """ & box & """ key --window %1 Return") With {.UseShellExecute = False, .RedirectStandardError = True})
+                Using x As Process = Process.Start(New ProcessStartInfo("xdotool", "search --name ^OK$ key --window %1 Return") With {.UseShellExecute = False, .RedirectStandardError = True})
                     x.WaitForExit()
                     If x.ExitCode = 0 Then answered += 1
                 End Using
