@@ -39,7 +39,7 @@ Module Run
 
     ''' <summary>
     ''' Runs mono exe with the arguments until it ends. A message box on the Xvfb display is
-    ''' answered with Return on its OK button; the result is how many were.
+    ''' answered with Return on its OK button; the result is how many boxes were shown.
     ''' </summary>
     Function Start(exe As String, args As String, Optional env As Dictionary(Of String, String) = Nothing) As Integer
         Dim psi As New ProcessStartInfo("mono", """" & exe & """ " & args)
@@ -51,17 +51,25 @@ Module Run
                 psi.EnvironmentVariables(kv.Key) = kv.Value
             Next
         End If
-        Dim answered As Integer = 0
+        Dim answered As New HashSet(Of String)
         Using p As Process = Process.Start(psi)
             For i As Integer = 1 To 600
-                If p.WaitForExit(200) Then Return answered
-                Using x As Process = Process.Start(New ProcessStartInfo("xdotool", "search --name ^OK$ key --window %1 Return") With {.UseShellExecute = False, .RedirectStandardError = True})
-                    x.WaitForExit()
-                    If x.ExitCode = 0 Then answered += 1
-                End Using
+                If p.WaitForExit(200) Then Return answered.Count
+                For Each box As String In Xdotool("search --name ^OK$").Split({vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                    answered.Add(box)
+                    Xdotool("key --window " & box & " Return")
+                Next
             Next
             p.Kill()
             Throw New TimeoutException(exe & " did not end")
+        End Using
+    End Function
+
+    Private Function Xdotool(args As String) As String
+        Using x As Process = Process.Start(New ProcessStartInfo("xdotool", args) With {.UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True})
+            Dim found As String = x.StandardOutput.ReadToEnd()
+            x.WaitForExit()
+            Return found
         End Using
     End Function
 

@@ -18,9 +18,9 @@ Partial Module Allgemein
         ' Any failing statement is skipped and execution continues with the next one.
         On Error Resume Next
         BasePfad = AppDomain.CurrentDomain.BaseDirectory
-        ' Paths are kept without a trailing backslash so that "\file" can be appended, e.g.
+        ' Paths are kept without a trailing separator so that "\file" can be appended, e.g.
         ' "C:\app\" becomes "C:\app".
-        If Right(BasePfad, 1) = "\" Then BasePfad = Left(BasePfad, BasePfad.Length - 1)
+        If Right(BasePfad, 1) = IO.Path.DirectorySeparatorChar Then BasePfad = Left(BasePfad, BasePfad.Length - 1)
         nTMPpfad = INIansiDirect.DirectRead(BasePfad & "\allcom.def", "setting", "PRGpath", "", 1024)
         If Right(nTMPpfad, 1) = "\" Then nTMPpfad = Left(nTMPpfad, nTMPpfad.Length - 1)
         If Not System.IO.File.Exists(nTMPpfad & "\planverw.mdb") Then
@@ -433,7 +433,7 @@ Partial Module Allgemein
             Try
                 Dim nAllplanWert As String = iniTMP.WertLesen("allcom", "AllplanWert", "", 1024)
                 Dim nAllplanMerkmal As String = iniTMP.WertLesen("allcom", "AllplanMerkmal", "", 1024)
-                Dim nAllplanExtend As String = ""
+                Dim nAllplanExtend As String = LCase(iniTMP.WertLesen("allcom", "AllplanExtend", "", 1024))
                 Dim nAllplanPROJWert As String = iniTMP.WertLesen("allcom", "AllplanExtend", "", 1024)
                 If LCase(nAllplanPROJWert) = LCase("true") Then
                     Dim cadFilter As New NALLCOMSERVERLib.CadElementFilter
@@ -666,9 +666,10 @@ Partial Module Allgemein
     ''' Each save part is enabled by a key of the same name in its own section set to "true", e.g.
     ''' [SaveIndex] SaveIndex=true. Every value in these sections has one leading character that is
     ''' dropped before use. A stored "_Plan A" writes "Plan A", a stored "_" writes "", and a
-    ''' missing key leaves the Allplan value unchanged.
+    ''' missing key leaves the Allplan value unchanged. With nLayoutWerte (V1) the [SaveEigen] values go
+    ''' to the layout itself instead of the rooms.
     ''' </summary>
-    Public Function AllplanPlanSpeichernV0() As Boolean
+    Public Function AllplanPlanSpeichernV0(Optional nLayoutWerte As Boolean = False) As Boolean
         Try
             Dim SaveAllplanPRJAttribut As Boolean, SaveAllplanPlanAttribut As Boolean
             Dim SaveAllplanIndexAttribut As Boolean, SaveAllplanEigenAttribut As Boolean, SaveAllplanMakroAttribut As Boolean
@@ -697,7 +698,7 @@ Partial Module Allgemein
             End If
             ' Plan and index changes are set on the layout object and committed together by one
             ' ApplyAttributes.
-            If SaveAllplanPlanAttribut Or SaveAllplanIndexAttribut Then
+            If SaveAllplanPlanAttribut Or SaveAllplanIndexAttribut Or (nLayoutWerte And SaveAllplanEigenAttribut) Then
                 'PlanWerte sichern
                 Dim nAllLay As NALLCOMSERVERLib.AllplLayout = nAllApp.ActiveProject.ActiveLayout
                 If SaveAllplanPlanAttribut Then
@@ -801,13 +802,29 @@ Partial Module Allgemein
                     TMPText = iniTMP.WertLesen("SaveIndex", "Originator", "", 1024)
                     If Len(TMPText) >= 1 Then nAllLay.Originator = Right(TMPText, Len(TMPText) - 1)
                 End If
+                If nLayoutWerte And SaveAllplanEigenAttribut Then
+                    iniTMP.WertSchreiben("allcom", "Info", "erweiterte Attribute in Allplan speichern ... ")
+                    ' Wert01..Wert<PRJDB> go to Value(0..), leaving out the slot that holds the size.
+                    Dim PRJDatenBank As Long = 20
+                    If IsNumeric(iniTMP.WertLesen("allcom", "PRJDB", "", 1024)) Then PRJDatenBank = CLng(iniTMP.WertLesen("allcom", "PRJDB", "", 1024))
+                    Dim Size_w As Integer = -1
+                    If IsNumeric(iniPRG.WertLesen("Allplan", "Size", "", 1024)) Then Size_w = CInt(iniPRG.WertLesen("Allplan", "Size", "", 1024))
+                    For wert_n As Integer = 1 To PRJDatenBank
+                        TMPText = iniTMP.WertLesen("SaveEigen", "Wert" & Format(wert_n, "00"), "", 1024)
+                        If wert_n <> Size_w And Len(TMPText) >= 1 Then nAllLay.Value(wert_n - 1) = Right(TMPText, Len(TMPText) - 1)
+                    Next
+                    TMPText = iniTMP.WertLesen("SaveEigen", "Size", "", 1024)
+                    If Size_w >= 1 And Size_w <= 20 And Len(TMPText) >= 1 Then nAllLay.Value(Size_w - 1) = Right(TMPText, Len(TMPText) - 1)
+                    TMPText = iniTMP.WertLesen("SaveEigen", "Scale", "", 1024)
+                    If Len(TMPText) >= 1 Then nAllLay.Scales = Right(TMPText, Len(TMPText) - 1)
+                End If
                 nAllLay.ApplyAttributes()
                 nAllLay = Nothing
             End If
             ' Only rooms named csp-pv or syrora-pv (any case) supply an ID. The IDs of all such
             ' rooms are joined with commas, and then one AVA import file is written for all of
             ' them with the same values for every room.
-            If SaveAllplanEigenAttribut Or SaveAllplanMakroAttribut Then
+            If Not nLayoutWerte And (SaveAllplanEigenAttribut Or SaveAllplanMakroAttribut) Then
                 'erweiterte Attribute sichern
                 iniTMP.WertSchreiben("allcom", "Info", "erweiterte Attribute in Allplan speichern ... ")
                 nAllplanWert = iniTMP.WertLesen("allcom", "AllplanWert", "", 1024)
@@ -912,6 +929,13 @@ Partial Module Allgemein
             Return True
         Catch ex As Exception
         End Try
+    End Function
+    ''' <summary>
+    ''' Same as V0, but the [SaveEigen] values Wert01..Wert&lt;PRJDB&gt;, Size and Scale go to the layout
+    ''' itself, and no room is read.
+    ''' </summary>
+    Public Function AllplanPlanSpeichernV1() As Boolean
+        Return AllplanPlanSpeichernV0(True)
     End Function
     ''' <summary>
     ''' Max missing or not numeric returns False before contacting Allplan. Smart symbols are
