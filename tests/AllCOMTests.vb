@@ -33,9 +33,12 @@ Public Class AllCOMTests
         IO.File.WriteAllText(file, text.Replace("|", vbCrLf) & vbCrLf)
     End Sub
 
-    ''' <summary>Runs the task that allcom.ini gives on the exchange folder; returns allcom.ini afterwards.</summary>
-    Private Function Task(ini As String, Optional read As String = "[allcom]|Language=DE|Version=2026|PRJpfad={0}") As String
-        Write(Path.Combine(x, "allcom.ini"), ini & "|" & String.Format(read, prj).Replace("[allcom]|", ""))
+    ''' <summary>The reading task, on the project folder.</summary>
+    Private Const Lesen As String = "[allcom]|ToDo=AllplanPlanLesen|Language=DE|Version=2026|PRJpfad={0}"
+
+    ''' <summary>Runs the task that allcom.ini ({0}: the project folder) gives on the exchange folder; returns allcom.ini afterwards.</summary>
+    Private Function Task(ini As String) As String
+        Write(Path.Combine(x, "allcom.ini"), String.Format(ini, prj))
         Start(Path.Combine(bin, "syroraallCOM.exe"), """" & x & """")
         Return File.ReadAllText(Path.Combine(x, "allcom.ini"))
     End Function
@@ -81,7 +84,7 @@ Public Class AllCOMTests
 
     <Fact>
     Public Sub C3_PlanLesenV0WritesIndexRowsAndThePlanWithRoomValues()
-        Assert.Contains("result=true", Task("[allcom]|ToDo=AllplanPlanLesen|IndexZeichen=3|AllplanExtend=true|AllplanWert=PV Wert|AllplanMerkmal=PV Merkmal"))
+        Assert.Contains("result=true", Task(Lesen & "|IndexZeichen=3|AllplanExtend=true|AllplanWert=PV Wert|AllplanMerkmal=PV Merkmal"))
         Assert.Equal({"DELETE FROM [Index] where [Nr] = 1",
                       "INSERT INTO [Index] ([Nr],[Index_Nr],[Datum],[Bearbeiter]) VALUES(1,0,#01-05-2026#,'planer')",
                       "INSERT INTO [Index] ([Nr],[Index_Nr],[Index],[Datum],[Bearbeiter],[Bemerkung]) VALUES(1,1,'A',#02-10-2026#,'planer','Erste Fassung')",
@@ -93,7 +96,7 @@ Public Class AllCOMTests
 
     <Fact>
     Public Sub C4_PlanLesenV1TakesFreeValuesScaleAndSizeFromTheLayout()
-        Assert.Contains("result=true", Task("[allcom]|ToDo=AllplanPlanLesen|PRJTyp=1|PRJDB=5|AllplanExtend=true|AllplanWert=PV Wert"))
+        Assert.Contains("result=true", Task(Lesen & "|PRJTyp=1|PRJDB=5|AllplanExtend=true|AllplanWert=PV Wert"))
         Dim update As String = Sql().Last()
         Assert.Contains("[Typ]='Ausfuehrung',[Wert01]='Wert eins',[Wert02]='Wert zwei',[Wert04]='',[Wert05]='',[Scale]='1:100',[Size]='A1',[Freigabe_Datum]=", update)
         Assert.DoesNotContain("Raumwert", update)
@@ -124,7 +127,7 @@ Public Class AllCOMTests
     <Fact>
     Public Sub IndexLabelsComeFromTheProjectAndOnlyLongerMemosAreCut()
         Write(Path.Combine(prj, "PlanVerw.ini"), "[Index]|prj=true|1=P1|2=P2")
-        Task("[allcom]|ToDo=AllplanPlanLesen|IndexZeichen=16")
+        Task(Lesen & "|IndexZeichen=16")
         Assert.Contains("VALUES(1,1,'P1',#02-10-2026#,'planer','AB-Erste Fassung')", Sql()(2))
         Assert.Contains("VALUES(1,2,'P2',#03-15-2026#,'zeichner','ert')", Sql()(3))
     End Sub
@@ -132,7 +135,7 @@ Public Class AllCOMTests
     <Fact>
     Public Sub BegrenzungWithoutIndexZeichenWritesTheOneLineForm()
         Write(Path.Combine(prj, "PlanVerw.ini"), "[Index]|Begrenzung=5")
-        Task("[allcom]|ToDo=AllplanPlanLesen|IndexZeichen=0")
+        Task(Lesen & "|IndexZeichen=0")
         Assert.Equal("|1|INSERT INTO Index ([Nr],[Index_Nr],[Datum],[Bearbeiter]) VALUES(1,0,#01-05-2026#,'planer')|UPDATE [Plan] set [Iindex_Nr]=0,[Iindex]='',[Idatum]=#01-05-2026#,[IBearbeiter]='planer',[IBemerkung]='' where Nr =1|Update Index set Datum=#01-05-2026#,Bearbeiter='planer' where Nr = 1 and Index_Nr=0", Sql()(0))
         Assert.StartsWith("UPDATE [Plan]", Sql()(1))
     End Sub
@@ -144,9 +147,57 @@ Public Class AllCOMTests
         l.@Name = "Plan 'A'"
         l.Element("Alteration").@Memo = "AB-O'Neil"
         doc.Save(state)
-        Task("[allcom]|ToDo=AllplanPlanLesen")
+        Task(Lesen)
         Assert.Contains(",'AB-ONeil')", Sql()(2))
         Assert.StartsWith("UPDATE [Plan] set [Name]='Plan ''A'''", Sql().Last())
+    End Sub
+
+    Private Function AvaImports() As String()
+        Return XDocument.Load(state).Root.Elements("AVAImport").Select(Function(e) e.Value).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub C5_PlanSpeichernV0SavesProjectPlanIndexAndRoomValues()
+        Dim ini As String = Task("[allcom]|ToDo=AllplanPlanSpeichern|AllplanWert=PV Wert|AllplanMerkmal=PV Merkmal|AllplanRoomID=PV ID|PlanRefresh=true" &
+                                 "|[SavePrj]|SavePrj=true|Bauherr=_Neuer Bauherr" &
+                                 "|[SavePlan]|SavePlan=true|Name=_Neuer Plan|SetChecked_Name=_frei|SetChecked_Date=_2026-04-01" &
+                                 "|[SaveIndex]|SaveIndex=true|Anzahl=2|1.Index=_c|1.Name=_ed1|1.Datum=_2026-04-02|1.Memo=_m1|2.Index=_d|2.Name=_ed2|2.Datum=_2026-04-03|2.Memo=_m2" &
+                                 "|[SaveEigen]|SaveEigen=true|Wert01=_X|Scale=_1:20|[SaveDok]|SaveDok=true|Merkmal06=_D6")
+        Assert.Contains("result=true", ini)
+        Dim doc As XDocument = XDocument.Load(state)
+        Assert.Equal({"Neuer Bauherr", "Musterstadt"}, doc.Root.Element("Project").Elements("Attribute").Select(Function(a) a.@Value))
+        Dim l As XElement = Layout(1)
+        Assert.Equal({"Neuer Plan", "Erdgeschoss", "frei", "2026-04-01T00:00:00"}, {l.@Name, l.@Label, l.@CheckedName, l.@CheckedDate})
+        Assert.Equal({"c|m1|2026-04-02T18:00:00|ed1", "d|m2|2026-04-03T18:00:00|ed2"}, l.Elements("Alteration").Select(Function(a) a.@Index & "|" & a.@Memo & "|" & a.@Date & "|" & a.@Editor))
+        Assert.Equal({"PV ID" & vbTab & "PV Wert 01" & vbTab & "PV Merkmal 02" & vbTab & "PV Merkmal 06" & vbTab & vbLf & "101" & vbTab & "X" & vbTab & "1:20" & vbTab & "D6" & vbTab & vbLf}, AvaImports())
+        Assert.Equal("Update_Label", doc.Root.Element("Executed").Value)
+    End Sub
+
+    <Fact>
+    Public Sub C6_PlanSpeichernV1SavesValuesSizeAndScaleInTheLayout()
+        Assert.Contains("result=true", Task("[allcom]|ToDo=AllplanPlanSpeichern|PRJTyp=1|[SaveEigen]|SaveEigen=true|Wert01=_A|Wert02=_B|Wert03=_nicht|Size=_A3|Scale=_1:50"))
+        Assert.Equal({"A", "B", "A3"}, Layout(1).Elements("Value").Select(Function(v) v.Value))
+        Assert.Equal("1:50", Layout(1).@Scales)
+        Assert.False(File.Exists(Path.Combine(x, "allcom.xac")))
+        Assert.Contains("result=true", Task(Lesen & "|PRJTyp=1"))
+        Assert.Contains("[Wert01]='A',[Wert02]='B',[Wert04]='',", Sql().Last())
+        Assert.Contains("[Scale]='1:50',[Size]='A3'", Sql().Last())
+    End Sub
+
+    <Fact>
+    Public Sub C10_MakroSpeichernImportsTheSymbolIDsOfEachEntry()
+        Assert.Contains("result=true", Task("[allcom]|ToDo=AllplanMakroSpeichern|AllplanRoomID=PV ID|Max=2|1.MakroName=Plankopf|1.AttributeMakro=PV Makro|1.AttributePV=K1|2.MakroName=Nordpfeil|2.AttributeMakro=PV Nord|2.AttributePV=N1"))
+        Assert.Equal({"PV ID" & vbTab & "PV Makro" & vbTab & vbLf & "201" & vbTab & "K1" & vbTab & vbLf & "202" & vbTab & "K1" & vbTab & vbLf,
+                      "PV ID" & vbTab & "PV Nord" & vbTab & vbLf & "203" & vbTab & "N1" & vbTab & vbLf}, AvaImports())
+        Assert.Contains("result=false", Task("[allcom]|ToDo=AllplanMakroSpeichern|AllplanRoomID=PV ID|1.MakroName=Plankopf"))
+    End Sub
+
+    <Fact>
+    Public Sub SavedValuesDropTheirFirstCharacterAndAnEmptyHistoryClearsIt()
+        Assert.Contains("result=true", Task("[allcom]|ToDo=AllplanPlanSpeichern|[SavePlan]|SavePlan=true|Label=_|[SaveIndex]|SaveIndex=true|Anzahl=0"))
+        Assert.Equal({"Grundriss EG", ""}, {Layout(1).@Name, Layout(1).@Label})
+        Assert.Empty(Layout(1).Elements("Alteration"))
+        Assert.Empty(AvaImports())
     End Sub
 
 End Class
