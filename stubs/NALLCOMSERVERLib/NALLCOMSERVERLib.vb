@@ -39,10 +39,6 @@ Friend Module State
 		If TypeOf v Is Date Then Return If(CDate(v) = Date.MinValue, "", XmlConvert.ToString(CDate(v), XmlDateTimeSerializationMode.Unspecified))
 		Return CStr(v)
 	End Function
-
-	Function AttributesOf(e As XElement) As List(Of ElementAttribute)
-		Return e.Elements("Attribute").Select(Function(a) New ElementAttribute With {.Name = Text(a, "Name"), .Value = Text(a, "Value")}).ToList()
-	End Function
 End Module
 
 Public Class AllplApplication
@@ -391,8 +387,19 @@ Public Class CadElements
 	End Function
 End Class
 
-Public Class Room
+''' <summary>A room or smart symbol of the document, with its attributes.</summary>
+Public Class CadElement
 	Friend E As XElement
+
+	Public ReadOnly Property Attributes As List(Of ElementAttribute)
+		Get
+			Return E.Elements("Attribute").Select(Function(a) New ElementAttribute With {.Name = Text(a, "Name"), .Value = Text(a, "Value")}).ToList()
+		End Get
+	End Property
+End Class
+
+Public Class Room
+	Inherits CadElement
 
 	Public ReadOnly Property Name As String
 		Get
@@ -405,26 +412,14 @@ Public Class Room
 			Return Text(E, "Function")
 		End Get
 	End Property
-
-	Public ReadOnly Property Attributes As List(Of ElementAttribute)
-		Get
-			Return AttributesOf(E)
-		End Get
-	End Property
 End Class
 
 Public Class SmartSymbolInstance
-	Friend E As XElement
+	Inherits CadElement
 
 	Public ReadOnly Property SmartSymbol As SmartSymbol
 		Get
 			Return New SmartSymbol With {.Name = Text(E, "Name")}
-		End Get
-	End Property
-
-	Public ReadOnly Property Attributes As List(Of ElementAttribute)
-		Get
-			Return AttributesOf(E)
 		End Get
 	End Property
 End Class
