@@ -53,8 +53,9 @@ Public Class AllCOMTests
 
     <Fact>
     Public Sub C0_UnknownTaskIsFalseAndMissingFoldersEndWithAMessage()
-        Assert.Contains("result=false", Task("[allcom]|ToDo=Unbekannt"))
-        Assert.Contains("Path=" & Path.Combine(bin, "syroraallCOM.exe"), Task("[allcom]|ToDo=Unbekannt"))
+        Dim ini As String = Task("[allcom]|ToDo=Unbekannt")
+        Assert.Contains("result=false", ini)
+        Assert.Contains("Path=" & Path.Combine(bin, "syroraallCOM.exe"), ini)
 
         File.Delete(Path.Combine(pv, "planverw.mdb"))
         Write(Path.Combine(x, "allcom.ini"), "[allcom]|ToDo=AllplanBereit")
