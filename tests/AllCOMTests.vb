@@ -159,6 +159,7 @@ Public Class AllCOMTests
 
     <Fact>
     Public Sub C5_PlanSpeichernV0SavesProjectPlanIndexAndRoomValues()
+        File.WriteAllText(Path.Combine(x, "allcom.xac"), "PV ID" & vbTab & "PV Wert 01" & vbTab & vbLf & "999" & vbTab & "alt" & vbTab & vbLf)
         Dim ini As String = Task("[allcom]|ToDo=AllplanPlanSpeichern|AllplanWert=PV Wert|AllplanMerkmal=PV Merkmal|AllplanRoomID=PV ID|PlanRefresh=true" &
                                  "|[SavePrj]|SavePrj=true|Bauherr=_Neuer Bauherr" &
                                  "|[SavePlan]|SavePlan=true|Name=_Neuer Plan|SetChecked_Name=_frei|SetChecked_Date=_2026-04-01" &

@@ -49,7 +49,7 @@ Partial Module Allgemein
             Dim seg() As String = Environment.GetCommandLineArgs()
             If UBound(seg) > 0 Then
                 nTMPpfad = Trim(Replace(seg(1), """", "", 1, -1, vbTextCompare))
-                If Right(TMPpfad, 1) = "\" Then TMPpfad = Right(TMPpfad, TMPpfad.Length - 1)
+                If Right(nTMPpfad, 1) = "\" Then nTMPpfad = Left(nTMPpfad, nTMPpfad.Length - 1)
                 If System.IO.Directory.Exists(nTMPpfad) Then
                     If System.IO.File.Exists(nTMPpfad & "\allcom.ini") Then TMPpfad = nTMPpfad
                 End If
@@ -903,6 +903,7 @@ Partial Module Allgemein
                         End If
                         ' Nothing is imported unless at least one column was added.
                         If IndexEigen <> vbTab Then
+                            If System.IO.File.Exists(avaDat) Then System.IO.File.Delete(avaDat)
                             SQLWrite(avaDat, nAllplanRoomID & IndexEigen)
                             For Each tmpAVA As String In Split(nAllSQLff, ",")
                                 SQLWrite(avaDat, tmpAVA & IndexDoku)
