@@ -41,6 +41,12 @@ Public Class AllplanIDsTests
                 Assert.Equal(Online, File.ReadAllText(f, Encoding.Unicode))
             Next
         End Using
+        Dim spaced As String = "[Version]" & vbCrLf & "x=1" & vbCrLf & "x=2" & vbCrLf & "Date = 2026-12-01" & vbCrLf
+        Using Serve(spaced, url)
+            Dim older As String = Target("[Version]" & vbCrLf & "Date=2025-01-31" & vbCrLf)
+            Start(Setup(url), older)
+            Assert.Equal(spaced, File.ReadAllText(older, Encoding.Unicode))
+        End Using
     End Sub
 
     <Fact>

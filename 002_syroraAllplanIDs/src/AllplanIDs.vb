@@ -80,10 +80,13 @@ Module AllplanIDs
 
                 End
             Else
-                ' Only text starting with [Version] (any case) is parsed.
+                ' Only text starting with [Version] (any case) is parsed; other text ends the
+                ' program, so no file gets it.
                 If Left(data.Trim, "[Version]".Length).ToLower = "[Version]".ToLower Then
                     ini_file_incl_date.FillDictionary(data.Trim, _
                                                       True)
+                Else
+                    End
                 End If
                 date_online = GetDateTimeFromString(ini_file_incl_date.WertLesen("Version", "Date", "").Trim)
                 If log <> "" Then

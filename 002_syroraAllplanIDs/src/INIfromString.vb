@@ -58,12 +58,12 @@ Public Class INIfromString
 
 				' Value auslesen "PARAM=WERT"
 			ElseIf InStr(ZeileX, "=") > 0 AndAlso aktuellerKey <> "" Then
-				' Splits the untrimmed line at the first "=" only, so values may contain "="; key
-				' and value keep their spaces, so "a = 1" stores key "a " and value " 1".
+				' Splits the line at the first "=" only, so values may contain "="; key and value
+				' are trimmed, so "a = 1" stores key "a" and value "1".
 				Dim aktuellerWert() As String = Split(ZeilenSplit(iX).TrimStart(New Char() {}), "=", 2, CompareMethod.Text)
-				' Key is lowered section, a null char and lowered key. A repeated pair throws
-				' ArgumentException, also across calls with nClear False.
-				nDictionary.Add(aktuellerKey.ToLower & vbNullChar & aktuellerWert(0).ToLower, aktuellerWert(1))
+				' Key is lowered section, a null char and lowered key. A repeated pair keeps the
+				' later value, also across calls with nClear False.
+				nDictionary(aktuellerKey.ToLower & vbNullChar & aktuellerWert(0).Trim.ToLower) = aktuellerWert(1).Trim
 			End If
 
 		Next

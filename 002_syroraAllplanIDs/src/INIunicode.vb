@@ -175,7 +175,8 @@ Public Class INIunicode
 		If File.Exists(m_Pfad) = False Then Exit Function
 
 		' Replaces every "[Old]" in the whole text case-insensitively, including in values or
-		' comments. Returns True even when nothing was done.
+		' comments. Returns True even when nothing was done. An ANSI file is converted first.
+		If m_isUnicode = False Then convertANSI2UNICODE()
 		File.WriteAllText(m_Pfad, Replace(File.ReadAllText(m_Pfad, Encoding.Unicode), $"[{OldSchlüssel}]", $"[{NewSchlüssel}]", 1, -1, CompareMethod.Text), Encoding.Unicode)
 
 	End Function
@@ -228,7 +229,7 @@ Public Class INIunicode
 
 					' Append the line to the new content if not skipping
 					If Not skipNextLine Then
-						newContent &= lines(i) & vbCrLf
+						newContent &= lines(i) & If(i < UBound(lines), vbCrLf, "")
 					End If
 				Next
 

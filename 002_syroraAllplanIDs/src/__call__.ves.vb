@@ -54,8 +54,8 @@ Module _WriteRead
 
 		Dim byteArray As Byte() = File.ReadAllBytes(nFile)
 
-		' The first registered encoding whose BOM matches wins, so a UTF-32 little-endian file can
-		' also match the shorter UTF-16 BOM.
+		' The encoding with the longest matching BOM wins, so a UTF-32 little-endian file is not
+		' taken for UTF-16, whose shorter BOM matches the same first bytes.
 		Dim enc = DetectEncodingFromBom(byteArray)
 
 		If enc Is Nothing Then
@@ -72,7 +72,7 @@ Module _WriteRead
 
 	Private Function DetectEncodingFromBom(data As Byte()) As Encoding
 		On Error Resume Next
-		Return Encoding.GetEncodings().Select(Function(info) info.GetEncoding()).FirstOrDefault(Function(enc) DataStartsWithBom(data, enc))
+		Return Encoding.GetEncodings().Select(Function(info) info.GetEncoding()).OrderByDescending(Function(enc) enc.GetPreamble().Length).FirstOrDefault(Function(enc) DataStartsWithBom(data, enc))
 	End Function
 
 	Private Function DataStartsWithBom(data As Byte(), enc As Encoding) As Boolean
