@@ -211,24 +211,24 @@ Module allgemein
                 OleDr.Close()
             End With
 
-            oleCmd = New OleDb.OleDbCommand
-            With oleCmd
-                .Connection = oleConAccess
-                .CommandType = CommandType.Text
-                ' Only rows tagged Bereich = 'MySQL' are removed, so addresses from other sources
-                ' stay. The insert below sets the same tag, so the next run replaces exactly these
-                ' rows.
-                .CommandText = "DELETE FROM Adresse where Bereich = 'MySQL'"
-                Dim oleDR As OleDb.OleDbDataReader = .ExecuteReader
-                oleDR.Close()
-            End With
-
             Dim mySQLcmd As New MySql.Data.MySqlClient.MySqlCommand
             Dim mySQLda As New MySql.Data.MySqlClient.MySqlDataAdapter
             Dim myDT As New Data.DataTable
             mySQLcmd = New MySql.Data.MySqlClient.MySqlCommand("Select " & sListField & " From " & sDBTabelle, MysqlNeu)
             mySQLda.SelectCommand = mySQLcmd
             mySQLda.Fill(myDT)
+
+            oleCmd = New OleDb.OleDbCommand
+            With oleCmd
+                .Connection = oleConAccess
+                .CommandType = CommandType.Text
+                ' Only rows tagged Bereich = 'MySQL' are removed, so addresses from other sources
+                ' stay. The insert below sets the same tag, so the next run replaces exactly these
+                ' rows. It runs only after the MySQL select has succeeded.
+                .CommandText = "DELETE FROM Adresse where Bereich = 'MySQL'"
+                Dim oleDR As OleDb.OleDbDataReader = .ExecuteReader
+                oleDR.Close()
+            End With
             Dim datrows() As Data.DataRow
             For ix As Integer = 0 To myDT.Columns.Count - 1
                 datrows = myDT.Select("[" & myDT.Columns(ix).ColumnName & "] is null")
