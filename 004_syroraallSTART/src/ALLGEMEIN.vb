@@ -77,7 +77,9 @@ Module Allgemein
     End If
 
     'Run Program
+    Err.Clear()
     Shell(strZIEL, AppWinStyle.NormalFocus)
+    If Err.Number <> 0 Then MsgBox("Program can not be started:" & vbCrLf & strZIEL, MsgBoxStyle.MsgBoxSetForeground, "Info")
     End
 
   End Sub
