@@ -27,13 +27,12 @@ Module allgemein
             ' "refresh" is written back to the user INI and the program ends.
             If IO.Directory.Exists(sIniTmp) = False Or INIansiDirect.DirectRead(sIniAdr, "Einstellungen", "TmpDate", "", 1024) <> DateTime.Now.ToString("yyyyMMdd") Then
                 oINI.WertSchreiben("Einstellungen", "AdressenEinlesen", "refresh")
-                ' 64 + 0 shows the information icon with an OK button only.
-                MsgBox("Temporärer Pfad ist nicht definiert!" & vbCr & vbCr & "Einlesen von Adressen wird beendet!", 64 + 0, My.Application.Info.Description)
+                MsgBox("Temporärer Pfad ist nicht definiert!" & vbCr & vbCr & "Einlesen von Adressen wird beendet!", MsgBoxStyle.Information Or MsgBoxStyle.OkOnly, My.Application.Info.Description)
                 End
             End If
             If IO.File.Exists(sIniTmp & "\" & "Adresse.mdb") = False Then
                 oINI.WertSchreiben("Einstellungen", "AdressenEinlesen", "refresh")
-                MsgBox("Datenbank nicht vorhanden!" & vbCr & vbCr & sIniTmp & "\" & "Adresse.mdb", 64 + 0, My.Application.Info.Description)
+                MsgBox("Datenbank nicht vorhanden!" & vbCr & vbCr & sIniTmp & "\" & "Adresse.mdb", MsgBoxStyle.Information Or MsgBoxStyle.OkOnly, My.Application.Info.Description)
                 End
             End If
 
