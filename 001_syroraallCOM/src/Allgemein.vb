@@ -117,19 +117,19 @@ Partial Module Allgemein
         ' the previous value.
         SonderZeichenErsetzen = nString
         If Erweitert Then
-            If InStr(SonderZeichenErsetzen, """", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, """", "'", 1, -1, vbTextCompare).ToString
-            If InStr(SonderZeichenErsetzen, "[", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "[", "(", 1, -1, vbTextCompare).ToString
-            If InStr(SonderZeichenErsetzen, "]", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "]", ")", 1, -1, vbTextCompare).ToString
-            If InStr(SonderZeichenErsetzen, ":", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, ":", "", 1, -1, vbTextCompare).ToString
-            If InStr(SonderZeichenErsetzen, "*", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "*", "x", 1, -1, vbTextCompare).ToString
-            If InStr(SonderZeichenErsetzen, "?", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "?", "", 1, -1, vbTextCompare).ToString
-            If InStr(SonderZeichenErsetzen, "\", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "\", "", 1, -1, vbTextCompare).ToString
-            If InStr(SonderZeichenErsetzen, "/", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "/", "", 1, -1, vbTextCompare).ToString
-            If InStr(SonderZeichenErsetzen, "|", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "|", "", 1, -1, vbTextCompare).ToString
-            If InStr(SonderZeichenErsetzen, "<", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "<", "", 1, -1, vbTextCompare).ToString
-            If InStr(SonderZeichenErsetzen, ">", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, ">", "", 1, -1, vbTextCompare).ToString
+            If InStr(SonderZeichenErsetzen, """", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, """", "'", 1, -1, vbTextCompare)
+            If InStr(SonderZeichenErsetzen, "[", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "[", "(", 1, -1, vbTextCompare)
+            If InStr(SonderZeichenErsetzen, "]", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "]", ")", 1, -1, vbTextCompare)
+            If InStr(SonderZeichenErsetzen, ":", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, ":", "", 1, -1, vbTextCompare)
+            If InStr(SonderZeichenErsetzen, "*", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "*", "x", 1, -1, vbTextCompare)
+            If InStr(SonderZeichenErsetzen, "?", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "?", "", 1, -1, vbTextCompare)
+            If InStr(SonderZeichenErsetzen, "\", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "\", "", 1, -1, vbTextCompare)
+            If InStr(SonderZeichenErsetzen, "/", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "/", "", 1, -1, vbTextCompare)
+            If InStr(SonderZeichenErsetzen, "|", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "|", "", 1, -1, vbTextCompare)
+            If InStr(SonderZeichenErsetzen, "<", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "<", "", 1, -1, vbTextCompare)
+            If InStr(SonderZeichenErsetzen, ">", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, ">", "", 1, -1, vbTextCompare)
         Else
-            If InStr(SonderZeichenErsetzen, "'", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "'", "''", 1, -1, vbTextCompare).ToString
+            If InStr(SonderZeichenErsetzen, "'", vbTextCompare) > 0 Then SonderZeichenErsetzen = Replace(SonderZeichenErsetzen, "'", "''", 1, -1, vbTextCompare)
         End If
     End Function
     ''' <summary>
@@ -278,7 +278,7 @@ Partial Module Allgemein
             If Not System.IO.File.Exists(nPRJPath & "\plan.mdb") Then Exit Function
             ' With [Index] prj=true in the project's PlanVerw.ini, index labels come from that
             ' file; otherwise from planverw.ini.
-            Dim PRJautonummer As Boolean = IIf(LCase(nPRJini.WertLesen("Index", "prj", "", 1024)) = LCase("true"), True, False)
+            Dim PRJautonummer As Boolean = LCase(nPRJini.WertLesen("Index", "prj", "", 1024)) = LCase("true")
             Dim Index_z As Long = 100
             ' Index_z defaults to 100. A value of 0 or less disables trimming of revision memos.
             If IsNumeric(iniTMP.WertLesen("allcom", "IndexZeichen", "", 1024)) Then Index_z = CLng(iniTMP.WertLesen("allcom", "IndexZeichen", "", 1024))
@@ -501,7 +501,7 @@ Partial Module Allgemein
             If Not System.IO.Directory.Exists(nPRJPath) Then Exit Function
             Dim nPRJini As New INIansi(nPRJPath & "\PlanVerw.ini")
             If Not System.IO.File.Exists(nPRJPath & "\plan.mdb") Then Exit Function
-            Dim PRJautonummer As Boolean = IIf(LCase(nPRJini.WertLesen("Index", "prj", "", 1024)) = LCase("true"), True, False)
+            Dim PRJautonummer As Boolean = LCase(nPRJini.WertLesen("Index", "prj", "", 1024)) = LCase("true")
             Dim Index_z As Long = 100
             If IsNumeric(iniTMP.WertLesen("allcom", "IndexZeichen", "", 1024)) Then Index_z = CLng(iniTMP.WertLesen("allcom", "IndexZeichen", "", 1024))
             ' Number of free-attribute columns to fill, default 20.
