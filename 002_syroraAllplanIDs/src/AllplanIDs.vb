@@ -19,7 +19,7 @@ Module AllplanIDs
             ' restarted, so the log holds just the latest run.
             If File.Exists(Application.ExecutablePath.Replace(".exe", ".txt")) Then
                 File.Delete(Application.ExecutablePath.Replace(".exe", ".txt"))
-                log = (Application.ExecutablePath.Replace(".exe", ".txt"))
+                log = Application.ExecutablePath.Replace(".exe", ".txt")
                 _WriteRead.txt_WriteAll(log, Date.Now.ToString("yyyy.MM.dd HH:mm:ss") & vbNewLine, False, True)
             End If
         Catch ex As Exception
@@ -194,14 +194,12 @@ Module AllplanIDs
     ''' </summary>
     Private Function GetDateTimeFromString(ByVal nString As String) As Date
         Dim standard_date As Date = New Date(1, 1, 1)
-        Dim erg As New Date
-        erg = standard_date
+        Dim erg As Date = standard_date
         Try
             Dim Lines() As String
             Lines = Split(nString, "-", -1, CompareMethod.Text)
             If Lines.Length = 3 Then
-                Dim _date = New Date(Lines(0), Lines(1), Lines(2))
-                erg = _date
+                erg = New Date(Lines(0), Lines(1), Lines(2))
             End If
 
         Catch ex As Exception

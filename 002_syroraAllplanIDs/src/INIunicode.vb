@@ -154,9 +154,7 @@ Public Class INIunicode
 		Dim CharsCopied As Integer = GetPrivateProfileString(vbNullString, vbNullString, "", Buffer, BufferSize, m_Pfad)
 
 		'Wert zurück geben
-		Dim Ergebnis As String() = Left(Buffer, CharsCopied).Split(vbNullChar)
-
-		SektionenLesen = Ergebnis
+		SektionenLesen = Left(Buffer, CharsCopied).Split(vbNullChar)
 	End Function
 
 	''' <summary>
@@ -266,8 +264,7 @@ Public Class INIunicode
 		Dim CharsCopied As Integer = GetPrivateProfileString(vbNullString, vbNullString, "", Buffer, BufferSize, m_Pfad)
 
 		'Wert zurück geben
-		Dim Ergebnis As String() = "".Split(vbNullChar)
-		Ergebnis = Left(Buffer, CharsCopied).Split(vbNullChar)
+		Dim Ergebnis As String() = Left(Buffer, CharsCopied).Split(vbNullChar)
 
 		For x As Integer = 0 To UBound(Ergebnis)
 			If Ergebnis(x).Trim = "" Then Continue For
