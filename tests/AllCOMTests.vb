@@ -3,7 +3,7 @@ Imports System.Xml.Linq
 Imports Xunit
 
 ''' <summary>
-''' 001 syroraallCOM: C0..C10 of JOBS.md. Each test makes the plan management folder (planverw.mdb,
+''' 001 syroraallCOM. Each test makes the plan management folder (planverw.mdb,
 ''' planverw.ini, AddOn\DE2026.ini) with the exe in its allcom folder and the Allplan stand-in's
 ''' sample state beside it, a project folder and an exchange folder.
 ''' </summary>
@@ -52,7 +52,7 @@ Public Class AllCOMTests
     End Function
 
     <Fact>
-    Public Sub C0_UnknownTaskIsFalseAndMissingFoldersEndWithAMessage()
+    Public Sub UnknownTaskIsFalseAndMissingFoldersEndWithAMessage()
         Dim ini As String = Task("[allcom]|ToDo=Unbekannt")
         Assert.Contains("result=false", ini)
         Assert.Contains("Path=" & Path.Combine(bin, "syroraallCOM.exe"), ini)
@@ -69,14 +69,14 @@ Public Class AllCOMTests
     End Sub
 
     <Fact>
-    Public Sub C1_AllplanBereitTellsWhetherAllplanRuns()
+    Public Sub AllplanBereitTellsWhetherAllplanRuns()
         Assert.Contains("result=true", Task("[allcom]|ToDo=AllplanBereit"))
         File.Delete(state)
         Assert.Contains("result=false", Task("[allcom]|ToDo=AllplanBereit"))
     End Sub
 
     <Fact>
-    Public Sub C2_AllplanSpracheListsTheAttributeTypes()
+    Public Sub AllplanSpracheListsTheAttributeTypes()
         Dim ini As String = Task("[allcom]|ToDo=AllplanSprache")
         Assert.Contains("result=true", ini)
         Assert.Contains("Info=67", ini)
@@ -84,7 +84,7 @@ Public Class AllCOMTests
     End Sub
 
     <Fact>
-    Public Sub C3_PlanLesenV0WritesIndexRowsAndThePlanWithRoomValues()
+    Public Sub PlanLesenV0WritesIndexRowsAndThePlanWithRoomValues()
         Assert.Contains("result=true", Task(Lesen & "|IndexZeichen=3|AllplanExtend=true|AllplanWert=PV Wert|AllplanMerkmal=PV Merkmal"))
         Assert.Equal({"DELETE FROM [Index] where [Nr] = 1",
                       "INSERT INTO [Index] ([Nr],[Index_Nr],[Datum],[Bearbeiter]) VALUES(1,0,#01-05-2026#,'planer')",
@@ -96,7 +96,7 @@ Public Class AllCOMTests
     End Sub
 
     <Fact>
-    Public Sub C4_PlanLesenV1TakesFreeValuesScaleAndSizeFromTheLayout()
+    Public Sub PlanLesenV1TakesFreeValuesScaleAndSizeFromTheLayout()
         Assert.Contains("result=true", Task(Lesen & "|PRJTyp=1|PRJDB=5|AllplanExtend=true|AllplanWert=PV Wert"))
         Dim update As String = Sql().Last()
         Assert.Contains("[Typ]='Ausfuehrung',[Wert01]='Wert eins',[Wert02]='Wert zwei',[Wert04]='',[Wert05]='',[Scale]='1:100',[Size]='A1',[Freigabe_Datum]=", update)
@@ -104,13 +104,13 @@ Public Class AllCOMTests
     End Sub
 
     <Fact>
-    Public Sub C7_IstPlanAktuellOnlyForTheActiveLayout()
+    Public Sub IstPlanAktuellOnlyForTheActiveLayout()
         Assert.Contains("result=true", Task("[allcom]|ToDo=AllplanIstPlanAktuell|Nr=1"))
         Assert.Contains("result=false", Task("[allcom]|ToDo=AllplanIstPlanAktuell|Nr=2"))
     End Sub
 
     <Fact>
-    Public Sub C8_PlanWechselMakesTheLayoutActive()
+    Public Sub PlanWechselMakesTheLayoutActive()
         Assert.Contains("result=true", Task("[allcom]|ToDo=AllplanPlanWechsel|Nr=1"))
         Assert.Equal("true", Layout(1).@Active)
         Assert.Contains("result=true", Task("[allcom]|ToDo=AllplanPlanWechsel|Nr=2"))
@@ -119,7 +119,7 @@ Public Class AllCOMTests
     End Sub
 
     <Fact>
-    Public Sub C9_PrjAufrufWritesTheActiveProject()
+    Public Sub PrjAufrufWritesTheActiveProject()
         Dim ini As String = Task("[allcom]|ToDo=AllplanPrjAufruf")
         Assert.Contains("result=true", ini)
         Assert.Contains("[Projekt]" & vbCrLf & "Name=Musterhaus" & vbCrLf & "Path=/projects/Musterhaus" & vbCrLf & "Owner=planer", ini)
@@ -158,7 +158,7 @@ Public Class AllCOMTests
     End Function
 
     <Fact>
-    Public Sub C5_PlanSpeichernV0SavesProjectPlanIndexAndRoomValues()
+    Public Sub PlanSpeichernV0SavesProjectPlanIndexAndRoomValues()
         File.WriteAllText(Path.Combine(x, "allcom.xac"), "PV ID" & vbTab & "PV Wert 01" & vbTab & vbLf & "999" & vbTab & "alt" & vbTab & vbLf)
         Dim ini As String = Task("[allcom]|ToDo=AllplanPlanSpeichern|AllplanWert=PV Wert|AllplanMerkmal=PV Merkmal|AllplanRoomID=PV ID|PlanRefresh=true" &
                                  "|[SavePrj]|SavePrj=true|Bauherr=_Neuer Bauherr" &
@@ -176,7 +176,7 @@ Public Class AllCOMTests
     End Sub
 
     <Fact>
-    Public Sub C6_PlanSpeichernV1SavesValuesSizeAndScaleInTheLayout()
+    Public Sub PlanSpeichernV1SavesValuesSizeAndScaleInTheLayout()
         Assert.Contains("result=true", Task("[allcom]|ToDo=AllplanPlanSpeichern|PRJTyp=1|[SaveEigen]|SaveEigen=true|Wert01=_A|Wert02=_B|Wert03=_nicht|Size=_A3|Scale=_1:50"))
         Assert.Equal({"A", "B", "A3"}, Layout(1).Elements("Value").Select(Function(v) v.Value))
         Assert.Equal("1:50", Layout(1).@Scales)
@@ -187,7 +187,7 @@ Public Class AllCOMTests
     End Sub
 
     <Fact>
-    Public Sub C10_MakroSpeichernImportsTheSymbolIDsOfEachEntry()
+    Public Sub MakroSpeichernImportsTheSymbolIDsOfEachEntry()
         Assert.Contains("result=true", Task("[allcom]|ToDo=AllplanMakroSpeichern|AllplanRoomID=PV ID|Max=2|1.MakroName=Plankopf|1.AttributeMakro=PV Makro|1.AttributePV=K1|2.MakroName=Nordpfeil|2.AttributeMakro=PV Nord|2.AttributePV=N1"))
         Assert.Equal({"PV ID" & vbTab & "PV Makro" & vbTab & vbLf & "201" & vbTab & "K1" & vbTab & vbLf & "202" & vbTab & "K1" & vbTab & vbLf,
                       "PV ID" & vbTab & "PV Nord" & vbTab & vbLf & "203" & vbTab & "N1" & vbTab & vbLf}, AvaImports())

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary>004 syroraallSTART: S1 and S2 of JOBS.md, on a registry folder of the test's own.</summary>
+''' <summary>004 syroraallSTART, on a registry folder of the test's own.</summary>
 Public Class AllSTARTTests
 
     Private Const TypeLib As String = "{cba093c2-998c-11d2-a4e4-0000d1106f9c}"
@@ -38,7 +38,7 @@ Public Class AllSTARTTests
     End Function
 
     <Fact>
-    Public Sub S1_RegistersTheDllInTenPlacesAndStartsAllplan()
+    Public Sub RegistersTheDllInTenPlacesAndStartsAllplan()
         Dim dll As String = Nothing, answered As Integer
         Dim reg As String = StartWith(Values, {"Allplan.exe", "NemAll_AllplanComServer10.dll"}, dll, answered)
         Dim keys As String() = TypeLibKeys(reg)
@@ -52,7 +52,7 @@ Public Class AllSTARTTests
     End Sub
 
     <Fact>
-    Public Sub S2_MissingInfosProgramOrDllShowAMessageAndStartNothing()
+    Public Sub MissingInfosProgramOrDllShowAMessageAndStartNothing()
         Dim dll As String = Nothing, answered As Integer
         For Each c In {New With {.values = CStr(Nothing), .files = {"Allplan.exe", "NemAll_AllplanComServer10.dll"}},
                        New With {.values = Values, .files = {"NemAll_AllplanComServer10.dll"}},

@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Text
 Imports Xunit
 
-''' <summary>002 syroraAllplanIDs: I1..I4 of JOBS.md.</summary>
+''' <summary>002 syroraAllplanIDs.</summary>
 Public Class AllplanIDsTests
 
     Private Const Online As String = "[Version]" & vbCrLf & "Date=2026-12-01" & vbCrLf & "[Sample]" & vbCrLf & "1=served" & vbCrLf
@@ -28,7 +28,7 @@ Public Class AllplanIDsTests
     End Function
 
     <Fact>
-    Public Sub I1_MissingAndOlderTargetsGetTheDownloadAsUtf16()
+    Public Sub MissingAndOlderTargetsGetTheDownloadAsUtf16()
         Dim url As String = Nothing
         Using Serve(Online, url)
             Dim exe As String = Setup(url)
@@ -50,7 +50,7 @@ Public Class AllplanIDsTests
     End Sub
 
     <Fact>
-    Public Sub I2_SameOrNewerDateIsKeptAndMissingFolderSkipped()
+    Public Sub SameOrNewerDateIsKeptAndMissingFolderSkipped()
         Dim url As String = Nothing
         Using Serve(Online, url)
             Dim exe As String = Setup(url, ".txt")
@@ -68,7 +68,7 @@ Public Class AllplanIDsTests
     End Sub
 
     <Fact>
-    Public Sub I3_NoArgumentOrNothingServedTouchesNoFile()
+    Public Sub NoArgumentOrNothingServedTouchesNoFile()
         Dim url As String = Nothing
         Using Serve(Online, url)
             Dim exe As String = Setup(url, ".txt")
@@ -85,7 +85,7 @@ Public Class AllplanIDsTests
     End Sub
 
     <Fact>
-    Public Sub I4_DebugFileTargetsTheTempFolderAndLogIsOffWithoutTxt()
+    Public Sub DebugFileTargetsTheTempFolderAndLogIsOffWithoutTxt()
         Dim url As String = Nothing
         Using Serve(Online, url)
             Dim exe As String = Setup(url, ".debug")

@@ -4,7 +4,7 @@ Imports Mono.Data.Sqlite
 Imports MySql.Data.MySqlClient
 Imports Xunit
 
-''' <summary>003 syroraDBmysql: M1..M3 of JOBS.md, on a MariaDB database and folders of the test's own.</summary>
+''' <summary>003 syroraDBmysql, on a MariaDB database and folders of the test's own.</summary>
 Public Class DBmysqlTests
 
     Private ReadOnly db As String = "syrora_" & Guid.NewGuid().ToString("N").Substring(0, 12)
@@ -71,7 +71,7 @@ Public Class DBmysqlTests
     End Function
 
     <Fact>
-    Public Sub M1_ReplacesTheMySQLRowsCutToTheColumnsAndLogs()
+    Public Sub ReplacesTheMySQLRowsCutToTheColumnsAndLogs()
         Start(exe, "")
         Start(exe, "")
         Assert.Equal({"1|Alpha GmbH|Berlin|MySQL", "2|" & New String("B"c, 100) & "||MySQL", "3|Gamma|Ulm|MySQL", "9|Keep||Outlook"}, Adressen())
@@ -85,7 +85,7 @@ Public Class DBmysqlTests
     End Sub
 
     <Fact>
-    Public Sub M2_OldTmpDateOrMissingDatabaseAsksForRefresh()
+    Public Sub OldTmpDateOrMissingDatabaseAsksForRefresh()
         Dim before As String() = Adressen()
         File.WriteAllText(userIni, File.ReadAllText(userIni).Replace(Date.Now.ToString("yyyyMMdd"), "20200101"))
         Assert.Equal(1, Start(exe, ""))
@@ -99,7 +99,7 @@ Public Class DBmysqlTests
     End Sub
 
     <Fact>
-    Public Sub M3_NoFieldMappedChangesNothingAndAFailingConnectionIsLogged()
+    Public Sub NoFieldMappedChangesNothingAndAFailingConnectionIsLogged()
         Dim before As String() = Adressen()
         Settings("", "pw")
         Start(exe, "")
