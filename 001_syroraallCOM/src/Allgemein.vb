@@ -2,15 +2,15 @@ Option Strict Off
 Option Explicit On
 Partial Module Allgemein
 	Const OLE_E_ENUM_NOMORE As Integer = &H80040002
-	Dim iniPRG As New INIansi("")
-	Dim iniTMP As New INIansi("")
+	Dim iniPRG As New INIunicode("")
+	Dim iniTMP As New INIunicode("")
 	Dim PVpfad As String = ""
 	Dim sqlDat As String = ""
 	Dim avaDat As String = ""
 	Dim BasePfad As String = ""
 	Dim TMPpfad As String = ""
 	Dim nTMPpfad As String = ""
-	Dim iniDATEI As New INIansi("")
+	Dim iniDATEI As New INIunicode("")
     Dim Wartezeit As Integer = 199
 
 #Region "allgemeine Helferlein"
@@ -21,7 +21,7 @@ Partial Module Allgemein
         ' Paths are kept without a trailing separator so that "\file" can be appended, e.g.
         ' "C:\app\" becomes "C:\app".
         If Right(BasePfad, 1) = IO.Path.DirectorySeparatorChar Then BasePfad = Left(BasePfad, BasePfad.Length - 1)
-        nTMPpfad = INIansiDirect.DirectRead(BasePfad & "\allcom.def", "setting", "PRGpath", "", 1024)
+        nTMPpfad = INIunicodeDirect.DirectRead(BasePfad & "\allcom.def", "setting", "PRGpath", "", 1024)
         If Right(nTMPpfad, 1) = "\" Then nTMPpfad = Left(nTMPpfad, nTMPpfad.Length - 1)
         If Not System.IO.File.Exists(nTMPpfad & "\planverw.mdb") Then
             ' Fallback is the parent of the exe folder, e.g. C:\PV\allcom gives C:\PV.
@@ -38,7 +38,7 @@ Partial Module Allgemein
         ' Must follow the program path check; the readers and writers take Begrenzung, the index
         ' labels and the RaumArea settings from this file.
         iniPRG.Pfad = PVpfad & "\planverw.ini"
-        nTMPpfad = INIansiDirect.DirectRead(BasePfad & "\allcom.def", "setting", "TMPpath", "", 1024)
+        nTMPpfad = INIunicodeDirect.DirectRead(BasePfad & "\allcom.def", "setting", "TMPpath", "", 1024)
         If Right(nTMPpfad, 1) = "\" Then nTMPpfad = Left(nTMPpfad, nTMPpfad.Length - 1)
         ' TMPpath is accepted as soon as the folder exists. The later candidates also require an
         ' existing allcom.ini.
@@ -271,10 +271,10 @@ Partial Module Allgemein
         Try
             ' Language and Version are joined with no separator, e.g. "X" and "7" give
             ' AddOn\X7.ini.
-            Dim nAddOn As New INIansi(PVpfad & "\AddOn\" & iniTMP.WertLesen("allcom", "Language", "", 1024) & iniTMP.WertLesen("allcom", "Version", "", 1024) & ".ini")
+            Dim nAddOn As New INIunicode(PVpfad & "\AddOn\" & iniTMP.WertLesen("allcom", "Language", "", 1024) & iniTMP.WertLesen("allcom", "Version", "", 1024) & ".ini")
             Dim nPRJPath As String = iniTMP.WertLesen("allcom", "PRJpfad", "", 1024)
             If Not System.IO.Directory.Exists(nPRJPath) Then Exit Function
-            Dim nPRJini As New INIansi(nPRJPath & "\PlanVerw.ini")
+            Dim nPRJini As New INIunicode(nPRJPath & "\PlanVerw.ini")
             If Not System.IO.File.Exists(nPRJPath & "\plan.mdb") Then Exit Function
             ' With [Index] prj=true in the project's PlanVerw.ini, index labels come from that
             ' file; otherwise from planverw.ini.
@@ -496,10 +496,10 @@ Partial Module Allgemein
     ''' </summary>
     Public Function AllplanPlanLesenV1() As Boolean
         Try
-            Dim nAddOn As New INIansi(PVpfad & "\AddOn\" & iniTMP.WertLesen("allcom", "Language", "", 1024) & iniTMP.WertLesen("allcom", "Version", "", 1024) & ".ini")
+            Dim nAddOn As New INIunicode(PVpfad & "\AddOn\" & iniTMP.WertLesen("allcom", "Language", "", 1024) & iniTMP.WertLesen("allcom", "Version", "", 1024) & ".ini")
             Dim nPRJPath As String = iniTMP.WertLesen("allcom", "PRJpfad", "", 1024)
             If Not System.IO.Directory.Exists(nPRJPath) Then Exit Function
-            Dim nPRJini As New INIansi(nPRJPath & "\PlanVerw.ini")
+            Dim nPRJini As New INIunicode(nPRJPath & "\PlanVerw.ini")
             If Not System.IO.File.Exists(nPRJPath & "\plan.mdb") Then Exit Function
             Dim PRJautonummer As Boolean = LCase(nPRJini.WertLesen("Index", "prj", "", 1024)) = LCase("true")
             Dim Index_z As Long = 100

@@ -2,7 +2,7 @@ Module allgemein
     <STAThread>
     Sub Main()
         Dim sPFAD As String = ""
-        Dim oINI As New INIansi("")
+        Dim oINI As New INIunicode("")
         Dim sIniAdr As String = ""
         Dim sIniPl As String = ""
         Dim sIniTmp As String = ""
@@ -22,10 +22,10 @@ Module allgemein
             ' Connection data and field mappings come from the shared PlanVerw.ini, section MySQL.
             sIniPl = sPFAD & "\" & "PlanVerw.ini"
             '~~~> Tmp-Verzeichnis prüfen
-            sIniTmp = INIansiDirect.DirectRead(sIniAdr, "Einstellungen", "Tmp", "", 1024)
+            sIniTmp = INIunicodeDirect.DirectRead(sIniAdr, "Einstellungen", "Tmp", "", 1024)
             ' Both the Tmp folder and a TmpDate equal to today (yyyyMMdd) are required. Otherwise
             ' "refresh" is written back to the user INI and the program ends.
-            If IO.Directory.Exists(sIniTmp) = False Or INIansiDirect.DirectRead(sIniAdr, "Einstellungen", "TmpDate", "", 1024) <> DateTime.Now.ToString("yyyyMMdd") Then
+            If IO.Directory.Exists(sIniTmp) = False Or INIunicodeDirect.DirectRead(sIniAdr, "Einstellungen", "TmpDate", "", 1024) <> DateTime.Now.ToString("yyyyMMdd") Then
                 oINI.WertSchreiben("Einstellungen", "AdressenEinlesen", "refresh")
                 MsgBox("Temporärer Pfad ist nicht definiert!" & vbCr & vbCr & "Einlesen von Adressen wird beendet!", MsgBoxStyle.Information Or MsgBoxStyle.OkOnly, My.Application.Info.Description)
                 End
@@ -49,18 +49,18 @@ Module allgemein
         Dim oleCmd As New OleDb.OleDbCommand
 
         Try
-            Dim sDBPfad As String = Trim(INIansiDirect.DirectRead(sIniPl, "MySQL", "APfad", "", 1024))
+            Dim sDBPfad As String = Trim(INIunicodeDirect.DirectRead(sIniPl, "MySQL", "APfad", "", 1024))
             ' Labels are padded so every value starts at character 51. Here 2 spaces + "DBPfad"
             ' (6) + 42 spaces = 50.
             _WriteRead.txt_WriteAll(sWriteTxt, "  DBPfad" & Space(48 - Len("DBPfad")) & sDBPfad & vbCrLf, True, False)
-            Dim sDBName As String = INIansiDirect.DirectRead(sIniPl, "MySQL", "ADB", "", 1024)
+            Dim sDBName As String = INIunicodeDirect.DirectRead(sIniPl, "MySQL", "ADB", "", 1024)
             _WriteRead.txt_WriteAll(sWriteTxt, "  DBName" & Space(48 - Len("DBName")) & sDBName & vbCrLf, True, False)
-            Dim sDBUsr As String = INIansiDirect.DirectRead(sIniPl, "MySQL", "AUser", "", 1024)
+            Dim sDBUsr As String = INIunicodeDirect.DirectRead(sIniPl, "MySQL", "AUser", "", 1024)
             _WriteRead.txt_WriteAll(sWriteTxt, "  DBUSR" & Space(48 - Len("DBUSR")) & sDBUsr & vbCrLf, True, False)
-            Dim sDBPwd As String = INIansiDirect.DirectRead(sIniPl, "MySQL", "APWD", "", 1024)
+            Dim sDBPwd As String = INIunicodeDirect.DirectRead(sIniPl, "MySQL", "APWD", "", 1024)
             ' The password itself is never written to the log, only a fixed mask.
             _WriteRead.txt_WriteAll(sWriteTxt, "  DBPWD" & Space(48 - Len("DBPWD")) & "********" & vbCrLf, True, False)
-            Dim sDBTabelle As String = Trim(INIansiDirect.DirectRead(sIniPl, "MySQL", "ATabelle", "", 1024))
+            Dim sDBTabelle As String = Trim(INIunicodeDirect.DirectRead(sIniPl, "MySQL", "ATabelle", "", 1024))
             _WriteRead.txt_WriteAll(sWriteTxt, "  DBTabelle" & Space(48 - Len("DBTabelle")) & sDBTabelle & vbCrLf, True, False)
 
             oleConAccess = New OleDb.OleDbConnection
@@ -83,7 +83,7 @@ Module allgemein
             Dim sListField As String = ""
             Dim sListFieldMA As String = ""
             Dim sDBFeld As String
-            sDBFeld = Trim(INIansiDirect.DirectRead(sIniPl, "MySQL", "FID", "", 1024))
+            sDBFeld = Trim(INIunicodeDirect.DirectRead(sIniPl, "MySQL", "FID", "", 1024))
             ' "   DBFeld: " is 11 characters, so name plus padding to 39 again puts the value at
             ' character 51.
             _WriteRead.txt_WriteAll(sWriteTxt, "   DBFeld: FID" & Space(39 - Len("FID")) & sDBFeld & vbCrLf, True, False)
@@ -91,80 +91,80 @@ Module allgemein
                 sListField = sListField & "," & sDBFeld
                 sListFieldMA = sListFieldMA & "," & "ID"
             End If
-            sDBFeld = Trim(INIansiDirect.DirectRead(sIniPl, "MySQL", "FFirma", "", 1024))
+            sDBFeld = Trim(INIunicodeDirect.DirectRead(sIniPl, "MySQL", "FFirma", "", 1024))
             _WriteRead.txt_WriteAll(sWriteTxt, "   DBFeld: FFirma" & Space(39 - Len("FFirma")) & sDBFeld & vbCrLf, True, False)
             If sDBFeld <> "" Then
                 sListField = sListField & "," & sDBFeld
                 sListFieldMA = sListFieldMA & "," & "Firma"
             End If
-            sDBFeld = Trim(INIansiDirect.DirectRead(sIniPl, "MySQL", "FAnrede", "", 1024))
+            sDBFeld = Trim(INIunicodeDirect.DirectRead(sIniPl, "MySQL", "FAnrede", "", 1024))
             _WriteRead.txt_WriteAll(sWriteTxt, "   DBFeld: FAnrede" & Space(39 - Len("FAnrede")) & sDBFeld & vbCrLf, True, False)
             If sDBFeld <> "" Then
                 sListField = sListField & "," & sDBFeld
                 sListFieldMA = sListFieldMA & "," & "Anrede"
             End If
-            sDBFeld = Trim(INIansiDirect.DirectRead(sIniPl, "MySQL", "FVorname", "", 1024))
+            sDBFeld = Trim(INIunicodeDirect.DirectRead(sIniPl, "MySQL", "FVorname", "", 1024))
             _WriteRead.txt_WriteAll(sWriteTxt, "   DBFeld: FVorname" & Space(39 - Len("FVorname")) & sDBFeld & vbCrLf, True, False)
             If sDBFeld <> "" Then
                 sListField = sListField & "," & sDBFeld
                 sListFieldMA = sListFieldMA & "," & "VName"
             End If
-            sDBFeld = Trim(INIansiDirect.DirectRead(sIniPl, "MySQL", "FNachname", "", 1024))
+            sDBFeld = Trim(INIunicodeDirect.DirectRead(sIniPl, "MySQL", "FNachname", "", 1024))
             _WriteRead.txt_WriteAll(sWriteTxt, "   DBFeld: FNachname" & Space(39 - Len("FNachname")) & sDBFeld & vbCrLf, True, False)
             If sDBFeld <> "" Then
                 sListField = sListField & "," & sDBFeld
                 sListFieldMA = sListFieldMA & "," & "Name"
             End If
-            sDBFeld = Trim(INIansiDirect.DirectRead(sIniPl, "MySQL", "FStrasse", "", 1024))
+            sDBFeld = Trim(INIunicodeDirect.DirectRead(sIniPl, "MySQL", "FStrasse", "", 1024))
             _WriteRead.txt_WriteAll(sWriteTxt, "   DBFeld: FStrasse" & Space(39 - Len("FStrasse")) & sDBFeld & vbCrLf, True, False)
             If sDBFeld <> "" Then
                 sListField = sListField & "," & sDBFeld
                 sListFieldMA = sListFieldMA & "," & "Strasse"
             End If
-            sDBFeld = Trim(INIansiDirect.DirectRead(sIniPl, "MySQL", "FLand", "", 1024))
+            sDBFeld = Trim(INIunicodeDirect.DirectRead(sIniPl, "MySQL", "FLand", "", 1024))
             _WriteRead.txt_WriteAll(sWriteTxt, "   DBFeld: FLand" & Space(39 - Len("FLand")) & sDBFeld & vbCrLf, True, False)
             If sDBFeld <> "" Then
                 sListField = sListField & "," & sDBFeld
                 sListFieldMA = sListFieldMA & "," & "Land"
             End If
-            sDBFeld = Trim(INIansiDirect.DirectRead(sIniPl, "MySQL", "FPlz", "", 1024))
+            sDBFeld = Trim(INIunicodeDirect.DirectRead(sIniPl, "MySQL", "FPlz", "", 1024))
             _WriteRead.txt_WriteAll(sWriteTxt, "   DBFeld: FPlz" & Space(39 - Len("FPlz")) & sDBFeld & vbCrLf, True, False)
             If sDBFeld <> "" Then
                 sListField = sListField & "," & sDBFeld
                 sListFieldMA = sListFieldMA & "," & "Plz"
             End If
-            sDBFeld = Trim(INIansiDirect.DirectRead(sIniPl, "MySQL", "FOrt", "", 1024))
+            sDBFeld = Trim(INIunicodeDirect.DirectRead(sIniPl, "MySQL", "FOrt", "", 1024))
             _WriteRead.txt_WriteAll(sWriteTxt, "   DBFeld: FOrt" & Space(39 - Len("FOrt")) & sDBFeld & vbCrLf, True, False)
             If sDBFeld <> "" Then
                 sListField = sListField & "," & sDBFeld
                 sListFieldMA = sListFieldMA & "," & "Ort"
             End If
-            sDBFeld = Trim(INIansiDirect.DirectRead(sIniPl, "MySQL", "FTelefon", "", 1024))
+            sDBFeld = Trim(INIunicodeDirect.DirectRead(sIniPl, "MySQL", "FTelefon", "", 1024))
             _WriteRead.txt_WriteAll(sWriteTxt, "   DBFeld: FTelefon" & Space(39 - Len("FTelefon")) & sDBFeld & vbCrLf, True, False)
             If sDBFeld <> "" Then
                 sListField = sListField & "," & sDBFeld
                 sListFieldMA = sListFieldMA & "," & "Tel"
             End If
-            sDBFeld = Trim(INIansiDirect.DirectRead(sIniPl, "MySQL", "FTelefax", "", 1024))
+            sDBFeld = Trim(INIunicodeDirect.DirectRead(sIniPl, "MySQL", "FTelefax", "", 1024))
             _WriteRead.txt_WriteAll(sWriteTxt, "   DBFeld: FTelefax" & Space(39 - Len("FTelefax")) & sDBFeld & vbCrLf, True, False)
             If sDBFeld <> "" Then
                 sListField = sListField & "," & sDBFeld
                 sListFieldMA = sListFieldMA & "," & "Fax"
             End If
-            sDBFeld = Trim(INIansiDirect.DirectRead(sIniPl, "MySQL", "FMobil", "", 1024))
+            sDBFeld = Trim(INIunicodeDirect.DirectRead(sIniPl, "MySQL", "FMobil", "", 1024))
             _WriteRead.txt_WriteAll(sWriteTxt, "   DBFeld: FMobil" & Space(39 - Len("FMobil")) & sDBFeld & vbCrLf, True, False)
             If sDBFeld <> "" Then
                 sListField = sListField & "," & sDBFeld
                 sListFieldMA = sListFieldMA & "," & "Mobil"
             End If
-            sDBFeld = Trim(INIansiDirect.DirectRead(sIniPl, "MySQL", "FEmail", "", 1024))
+            sDBFeld = Trim(INIunicodeDirect.DirectRead(sIniPl, "MySQL", "FEmail", "", 1024))
             _WriteRead.txt_WriteAll(sWriteTxt, "   DBFeld: FEmail" & Space(39 - Len("FEmail")) & sDBFeld & vbCrLf, True, False)
             If sDBFeld <> "" Then
                 sListField = sListField & "," & sDBFeld
                 sListFieldMA = sListFieldMA & "," & "Email"
             End If
 
-            sDBFeld = Trim(INIansiDirect.DirectRead(sIniPl, "MySQL", "FInternet", "", 1024))
+            sDBFeld = Trim(INIunicodeDirect.DirectRead(sIniPl, "MySQL", "FInternet", "", 1024))
             _WriteRead.txt_WriteAll(sWriteTxt, "   DBFeld: FInternet" & Space(39 - Len("FInternet")) & sDBFeld & vbCrLf, True, False)
             If sDBFeld <> "" Then
                 sListField = sListField & "," & sDBFeld
