@@ -1,6 +1,6 @@
 Option Strict Off
 Option Explicit On
-Partial Module Allgemein
+Module Allgemein
 	Const OLE_E_ENUM_NOMORE As Integer = &H80040002
 	Dim iniPRG As New INIunicode("")
 	Dim iniTMP As New INIunicode("")
